@@ -148,7 +148,12 @@ L0:
             Dim myProcess2 As Process
             Dim proname2 As String
             For Each myProcess2 In Process.GetProcesses
-                proname2 = myProcess2.ProcessName
+                Try
+                    proname2 = myProcess2.ProcessName
+                Catch ex As InvalidOperationException
+                    ' The process ended after the list was taken (Mono reads each name late).
+                    Continue For
+                End Try
                 If proname2 = gamepro Then
                     bRetValue2 = True
                 End If
@@ -188,7 +193,8 @@ L0:
                 GetWindowRect(hFore, rect)
                 GetWindowText(hFore, myStr2, myStr2.Length)
 
-                If rect.Width = Screen.PrimaryScreen.Bounds.Width And rect.Height = Screen.PrimaryScreen.Bounds.Height And String.Compare(myStr2, "Program Manager") <> 0 Then
+                ' GetWindowRect fills in left, top, right and bottom, so Width holds right and Height bottom.
+                If rect.Width - rect.X = Screen.PrimaryScreen.Bounds.Width And rect.Height - rect.Y = Screen.PrimaryScreen.Bounds.Height And String.Compare(myStr2, "Program Manager") <> 0 Then
                     fullscreen = True
                 End If
             End If
@@ -202,7 +208,12 @@ L0:
         Dim myProcess2 As Process
         Dim proname2 As String
         For Each myProcess2 In Process.GetProcesses
-            proname2 = myProcess2.ProcessName
+            Try
+                proname2 = myProcess2.ProcessName
+            Catch ex As InvalidOperationException
+                ' The process ended after the list was taken (Mono reads each name late).
+                Continue For
+            End Try
 
             For n = 1 To listmax
                 ' Exact, case-sensitive match on the process name without ".exe". The first match

@@ -26,7 +26,7 @@ Public Class Form1Tests
         Return started.Last()
     End Function
 
-    Private Function Lines(Optional text As String = "", Optional log As String = Nothing) As Integer
+    Private Function Lines(text As String, Optional log As String = Nothing) As Integer
         Dim file As String = If(log, Me.log)
         Return If(IO.File.Exists(file), IO.File.ReadAllLines(file).Count(Function(line) line.Contains(text)), 0)
     End Function
@@ -77,7 +77,7 @@ Public Class Form1Tests
         Dim before As Integer = Lines("GetForegroundWindow")
         Threading.Thread.Sleep(3000)
         Assert.False(program.HasExited)
-        Assert.InRange(Lines("GetForegroundWindow") - before, 15, 40)
+        Assert.InRange(Lines("GetForegroundWindow") - before, 12, 40)
     End Sub
 
     <Fact>

@@ -139,8 +139,6 @@ L0:
     Private Sub offtimer_Tick(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles offtimer.Tick
         tim = tim + 1
         Dim bRetValue2 As Boolean = False
-        Dim bRetValue1 As Boolean = False
-        Dim sd As Boolean = False
         ' At the 1000 ms interval, the first ten ticks give about 10 seconds of grace before the
         ' exit check runs. After that it runs on every tick.
         If tim >= 10 Then
@@ -160,9 +158,6 @@ L0:
             Next
 
             If bRetValue2 = False Then
-                sd = True
-            End If
-            If sd = True Then
                 offtimer.Enabled = False
                 stepd = False
                 ' Only what was switched on for this entry is undone.

@@ -138,26 +138,26 @@ L0:
 
     Private Sub offtimer_Tick(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles offtimer.Tick
         tim = tim + 1
-        Dim bRetValue2 As Boolean = False
+        Dim gameRunning As Boolean = False
         ' At the 1000 ms interval, the first ten ticks give about 10 seconds of grace before the
         ' exit check runs. After that it runs on every tick.
         If tim >= 10 Then
 
-            Dim myProcess2 As Process
-            Dim proname2 As String
-            For Each myProcess2 In Process.GetProcesses
+            Dim myProcess As Process
+            Dim proname As String
+            For Each myProcess In Process.GetProcesses
                 Try
-                    proname2 = myProcess2.ProcessName
+                    proname = myProcess.ProcessName
                 Catch ex As InvalidOperationException
                     ' The process ended after the list was taken (Mono reads each name late).
                     Continue For
                 End Try
-                If proname2 = gamepro Then
-                    bRetValue2 = True
+                If proname = gamepro Then
+                    gameRunning = True
                 End If
             Next
 
-            If bRetValue2 = False Then
+            If gameRunning = False Then
                 offtimer.Enabled = False
                 stepd = False
                 ' Only what was switched on for this entry is undone.
@@ -180,16 +180,16 @@ L0:
             Dim hFore As IntPtr = GetForegroundWindow()
             ' The taskbar and the desktop ("Program Manager") are excluded, since either can span
             ' the whole screen.
-            Dim b As IntPtr = FindWindow("Shell_TrayWnd", "")
+            Dim taskbar As IntPtr = FindWindow("Shell_TrayWnd", "")
             ' One extra character for the terminating null.
-            Dim myStr2 As String = Space(GetWindowTextLength(hFore) + 1)
-            If hFore <> IntPtr.Zero And hFore <> b Then
+            Dim title As String = Space(GetWindowTextLength(hFore) + 1)
+            If hFore <> IntPtr.Zero And hFore <> taskbar Then
                 Dim rect As New Rectangle()
                 GetWindowRect(hFore, rect)
-                GetWindowText(hFore, myStr2, myStr2.Length)
+                GetWindowText(hFore, title, title.Length)
 
                 ' GetWindowRect fills in left, top, right and bottom, so Width holds right and Height bottom.
-                If rect.Width - rect.X = Screen.PrimaryScreen.Bounds.Width And rect.Height - rect.Y = Screen.PrimaryScreen.Bounds.Height And String.Compare(myStr2, "Program Manager") <> 0 Then
+                If rect.Width - rect.X = Screen.PrimaryScreen.Bounds.Width And rect.Height - rect.Y = Screen.PrimaryScreen.Bounds.Height And String.Compare(title, "Program Manager") <> 0 Then
                     fullscreen = True
                 End If
             End If
@@ -200,11 +200,11 @@ L0:
                 checktimer.Interval = normalcheckclock
             End If
         End If
-        Dim myProcess2 As Process
-        Dim proname2 As String
-        For Each myProcess2 In Process.GetProcesses
+        Dim myProcess As Process
+        Dim proname As String
+        For Each myProcess In Process.GetProcesses
             Try
-                proname2 = myProcess2.ProcessName
+                proname = myProcess.ProcessName
             Catch ex As InvalidOperationException
                 ' The process ended after the list was taken (Mono reads each name late).
                 Continue For
@@ -214,7 +214,7 @@ L0:
                 ' Exact, case-sensitive match on the process name without ".exe". The first match
                 ' wins, and scanning stops so only one game is tracked until offtimer restores the
                 ' settings.
-                If proname2 = gamelistpro(n) Then
+                If proname = gamelistpro(n) Then
                     gamepro = gamelistpro(n)
                     checktimer.Enabled = False
                     If gamelisthdr(n) <> "0" Then
